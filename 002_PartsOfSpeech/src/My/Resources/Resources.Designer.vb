@@ -96,10 +96,13 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to ; EBNF Grammar for identifying verbs nouns pronouns and adjectives
-        '''; there should always be a parts of speech in a sentence.
-        '''poem = {line };
-        '''line = {verb | noun } verbs_and_nouns.verbs_and_nouns = {verb | noun } {{verb | noun} eol };.
+        '''  Looks up a localized string similar to (* EBNF grammar for the parts of speech sample.                          *)
+        '''(* A poem is a series of lines; a line is a run of plain words that ends  *)
+        '''(* in a word carrying its punctuation, so &quot;red.&quot; is a single token.       *)
+        '''poem = line, {line};
+        '''line = {word}, punctuated_word;
+        '''word = ?RegularExpression? &quot;[A-Za-z&apos;]+&quot;;
+        '''punctuated_word = ?RegularExpression? &quot;[A-Za-z&apos;]+[.,;:!?]&quot;;.
         '''</summary>
         Friend ReadOnly Property PartsOfSpeech_EBNF() As String
             Get
@@ -117,7 +120,7 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to i|you|he|she|it|we|us|they|them|me|my|mine|myself|yourself|herself|himself|itself|ourselves|yourselves|themselves|his|her|hers|its|our|ours|your|yours|their|theirs|who|whom|which|that|whose|this|these|those|that.
+        '''  Looks up a localized string similar to i|you|he|she|it|we|us|they|them|me|my|mine|myself|yourself|herself|himself|itself|ourselves|yourselves|themselves|his|her|hers|its|our|ours|your|yours|their|theirs|who|whom|which|that|whose|this|these|those.
         '''</summary>
         Friend ReadOnly Property pronouns() As String
             Get
