@@ -347,7 +347,7 @@ namespace Infragistics.SyntaxParsing.Samples
             this.AddRtfHeader(sb);
             this.AddRtfEnd(sb);
 
-            this.VerifyEncoding(sb);
+            sb = this.VerifyEncoding(sb);
 
             this.textBox.Rtf = sb.ToString();
 

@@ -294,6 +294,11 @@ namespace Infragistics.SyntaxParsing.Samples
 
         private void HighlightTextInternal()
         {
+            // Text typed since the parsed text was queued would be lost; the debounce timer queues
+            // it again.
+            if (textBox.Text != this.currentText)
+                return;
+
             if (Highlighting != null)
                 Highlighting(this, EventArgs.Empty);
 
@@ -478,6 +483,7 @@ namespace Infragistics.SyntaxParsing.Samples
         public void Dispose()
         {
             this.isDisposing = true;
+            this.timer.Dispose();
             // Waits up to one second for the loop to notice isDisposing. After that the thread is
             // aborted.
             this.threadAutoHighlight.Join(1000);
@@ -495,6 +501,10 @@ namespace Infragistics.SyntaxParsing.Samples
         /// </summary>
         private void OnTimerTick(object state)
         {
+            // A tick can still come after the text box is gone.
+            if (this.isDisposing)
+                return;
+
             textBox.Invoke(new MethodInvoker(HighlightText));
             timer.Change(-1,REFRESH_INTERVAL);
         }

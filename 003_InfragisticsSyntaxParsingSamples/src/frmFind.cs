@@ -5,10 +5,6 @@ using System.Windows.Forms;
 
 namespace Infragistics.SyntaxParsing.Samples
 {
-	public delegate void FindHandler( object sender, FindEventArgs e );
-	public delegate void ReplaceHandler( object sender, ReplaceEventArgs e );
-	public delegate void ReplaceAllHandler( object sender, ReplaceEventArgsBase e );
-
 	/// <summary>
 	/// When Success is false, CharPos is -1.
 	/// </summary>
@@ -246,16 +242,16 @@ namespace Infragistics.SyntaxParsing.Samples
 			if ( string.IsNullOrEmpty( textToReplaceWith ) )
 				return;
 
-			int			foundAt = this.currentPos;
-			string		thisPart = foundAt >= 0 ? this.text.Substring( startAt, textToFind.Length ) : string.Empty;
+			// The match that ends at startAt (the one Find Next selected) or the next one, or -1.
+			int			foundAt = this._FindNext( Math.Max( 0, startAt - textToFind.Length ), false );
 
-			if ( this.Replace != null )
+			if ( this.Replace != null && foundAt >= 0 )
 			{
 				ReplaceEventArgs	args = new ReplaceEventArgs( textToFind, textToReplaceWith, foundAt );
 
 				// Let the outer world take care of this one. Assume the replacement has been done there.
-				this.text.Remove( startAt, textToFind.Length );
-				this.text.Insert( startAt, textToReplaceWith );
+				this.text = this.text.Remove( foundAt, textToFind.Length ).Insert( foundAt, textToReplaceWith );
+				this.currentPos = foundAt + textToReplaceWith.Length;
 
 				this.Replace( this, args );
 			}
