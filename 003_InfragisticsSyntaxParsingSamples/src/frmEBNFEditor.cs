@@ -188,6 +188,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
             // ShowDialog is modal, so the code below runs only after the editor window has closed.
             this.ShowDialog(mainForm);
+            result = this.lastResult;
 
             if (grammar != null && result != null && result.Success)
                 grammar.InitializeFrom(this.importer.Grammar);
@@ -209,6 +210,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
         private void highlighter_CompileComplete(object sender, CompileCompleteEventArgs e)
         {
+            this.lastResult = e.Result;
 
             IEnumerable<IErrorToken> errors = GetErrors(e.Result);
 
@@ -233,7 +235,7 @@ namespace Infragistics.SyntaxParsing.Samples
             this.suspended = false;
         }
 
-        private void OnMenuStripMenuItemClick(object sender, EventArgs e)
+        protected override void OnMenuStripMenuItemClick(object sender, EventArgs e)
         {
             ToolStripMenuItem mi = sender as ToolStripMenuItem;
 
@@ -245,12 +247,21 @@ namespace Infragistics.SyntaxParsing.Samples
                     frmOptions frm = new frmOptions();
                     frm.ShowMe(this, this.importer);
                     break;
+
+                default:
+                    base.OnMenuStripMenuItemClick(sender, e);
+                    break;
             }
         }
 
         #endregion //Base class overrides
 
         #region FileBackup
+        protected override void OnBeforeOverwrite(string filename)
+        {
+            this.BackupScript(filename);
+        }
+
         private void BackupScript(string filename)
         {
             if (string.IsNullOrEmpty(filename) || !File.Exists(filename))
@@ -674,9 +685,12 @@ namespace Infragistics.SyntaxParsing.Samples
         {
             Symbol sym = null;
 
-            StatementToken token = this.importer.FindToken(selStart, out sym);
+            // Typing a space passes the position after it, which is not in the text yet, so the
+            // token is looked up at the caret. Past the end of the last compiled text there is no
+            // token, and the list still opens.
+            StatementToken token = this.importer.FindToken(auto ? selStart - 1 : selStart, out sym);
 
-            if (token == null)
+            if (token == null && !auto)
                 return;
 
             // No completion is offered inside literal strings, special sequences or comments.

@@ -350,6 +350,9 @@ namespace Infragistics.SyntaxParsing.Samples
             if ( false == this.Disposing && false == this.IsDisposed )
             {
                 this.Visible = false;
+                // Mono leaves the focus on the hidden list, so it is handed back to the editor.
+                if ( this.Owner != null )
+                    this.Owner.Focus( );
                 e.Cancel = true;
             }
         }
