@@ -21,12 +21,10 @@ namespace Infragistics.SyntaxParsing
     /// <summary>A span of text.</summary>
     public abstract class TokenBase
     {
-        internal TokenBase(string text, int characterPosition, int line, int column)
+        internal TokenBase(string text, int characterPosition)
         {
             this.Text = text;
             this.CharacterPosition = characterPosition;
-            this.Line = line;
-            this.Column = column;
         }
 
         /// <summary>The text of the token.</summary>
@@ -41,12 +39,6 @@ namespace Infragistics.SyntaxParsing
             get { return this.Text.Length; }
         }
 
-        /// <summary>One-based line of the first character.</summary>
-        public int Line { get; private set; }
-
-        /// <summary>One-based column of the first character.</summary>
-        public int Column { get; private set; }
-
         public override string ToString()
         {
             return this.Text;
@@ -59,8 +51,8 @@ namespace Infragistics.SyntaxParsing
     /// </summary>
     public class ParseTreeTokenBase : TokenBase
     {
-        internal ParseTreeTokenBase(string text, int characterPosition, int line, int column, TerminalSymbol terminalSymbol)
-            : base(text, characterPosition, line, column)
+        internal ParseTreeTokenBase(string text, int characterPosition, TerminalSymbol terminalSymbol)
+            : base(text, characterPosition)
         {
             this.TerminalSymbol = terminalSymbol;
         }
@@ -72,8 +64,8 @@ namespace Infragistics.SyntaxParsing
     /// <summary>Scanned text: a terminal symbol's match, or whitespace (no terminal symbol).</summary>
     public class Token : ParseTreeTokenBase
     {
-        internal Token(string text, int characterPosition, int line, int column, TerminalSymbol terminalSymbol)
-            : base(text, characterPosition, line, column, terminalSymbol)
+        internal Token(string text, int characterPosition, TerminalSymbol terminalSymbol)
+            : base(text, characterPosition, terminalSymbol)
         {
         }
     }
@@ -81,8 +73,8 @@ namespace Infragistics.SyntaxParsing
     /// <summary>Text no terminal symbol matches, or the token at which parsing failed.</summary>
     public class ErrorToken : ParseTreeTokenBase, IErrorToken
     {
-        internal ErrorToken(string text, int characterPosition, int line, int column, TerminalSymbol terminalSymbol, string description)
-            : base(text, characterPosition, line, column, terminalSymbol)
+        internal ErrorToken(string text, int characterPosition, TerminalSymbol terminalSymbol, string description)
+            : base(text, characterPosition, terminalSymbol)
         {
             this.Description = description;
         }

@@ -73,9 +73,7 @@ namespace Infragistics.SyntaxParsing
 
         private ErrorToken NewError(string tokenText, int position, TerminalSymbol terminal, string description)
         {
-            int column;
-            int line = this.lines.GetLine(position, out column);
-            return new ErrorToken(tokenText, position, line, column, terminal, description);
+            return new ErrorToken(tokenText, position, terminal, description);
         }
 
         #region Scanner
@@ -86,12 +84,12 @@ namespace Infragistics.SyntaxParsing
             int i = 0;
             while (i < text.Length)
             {
-                int j = i, column, line = this.lines.GetLine(i, out column);
+                int j = i;
                 if (char.IsWhiteSpace(text[i]))
                 {
                     while (j < text.Length && char.IsWhiteSpace(text[j]))
                         j++;
-                    this.tokens.Add(new Token(text.Substring(i, j - i), i, line, column, null));
+                    this.tokens.Add(new Token(text.Substring(i, j - i), i, null));
                 }
                 else
                 {
@@ -100,7 +98,7 @@ namespace Infragistics.SyntaxParsing
                     if (terminal != null)
                     {
                         j = i + length;
-                        this.tokens.Add(new Token(text.Substring(i, length), i, line, column, terminal));
+                        this.tokens.Add(new Token(text.Substring(i, length), i, terminal));
                     }
                     else
                     {
@@ -322,8 +320,7 @@ namespace Infragistics.SyntaxParsing
             this.Build(symbol.Root, s, e, children);
             int position = s < this.input.Count ? this.tokens[this.input[s]].CharacterPosition : this.text.Length;
             int end = e > s ? this.tokens[this.input[e - 1]].CharacterPosition + this.tokens[this.input[e - 1]].Length : position;
-            int column, line = this.lines.GetLine(position, out column);
-            ParseTreeTokenBase span = new ParseTreeTokenBase(this.text.Substring(position, end - position), position, line, column, null);
+            ParseTreeTokenBase span = new ParseTreeTokenBase(this.text.Substring(position, end - position), position, null);
             return new ParseNode(span, symbol, rule, children);
         }
 
