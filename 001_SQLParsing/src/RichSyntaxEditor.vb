@@ -67,13 +67,10 @@ Public Class RichSyntaxEditor
                 Me.Select(token.CharacterPosition, token.Length)
                 Me.SelectionColor = System.Drawing.Color.Red
             Else
-                ' Tokens with no terminal symbol or no dictionary entry become black, and the
-                ' colour is only set when it differs.
+                ' Tokens with no terminal symbol or no dictionary entry become black.
                 If token.TerminalSymbol Is Nothing OrElse Not Me.ColorizedTerminalSymbolTokens.ContainsKey(token.TerminalSymbol.Value.ToLower) Then
                     Me.Select(token.CharacterPosition, token.Length)
-                    If Me.SelectionColor <> System.Drawing.Color.Black Then
-                        Me.SelectionColor = System.Drawing.Color.Black
-                    End If
+                    Me.SelectionColor = System.Drawing.Color.Black
                 Else
                     If Not Me.ColorizedTerminalSymbolTokens.ContainsKey(token.TerminalSymbol.Value.ToLower) Then
                         Me.Select(token.CharacterPosition, token.Length)
@@ -132,10 +129,7 @@ Public Class RichSyntaxEditor
             ' report the first error - show it in the GUI event you might show all errors
             RaiseEvent ParseComplete(String.Format(My.Resources.ParsingError, tree.Errors(0)))
         End If
-        ' A zero-length black selection keeps the next typed text from taking the last token's
-        ' colour.
         Me.Select(PosBefore, 0)
-        Me.SelectionColor = Color.Black
         isPainted = True
     End Sub
 

@@ -144,4 +144,43 @@ Public Class FrmMainTests
         Assert.Equal("Line 1, Column 28", lblCursor.Text)
         AssertColor(Color.Blue, "LIMIT")
     End Sub
+
+    ''' <summary>Types one character (ChrW(8) is Backspace) as the keyboard does, with WM_CHAR.</summary>
+    Private Sub Press(c As Char)
+        editor.WindowTarget.OnMessage(Message.Create(editor.Handle, &H102, New IntPtr(AscW(c)), IntPtr.Zero))
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub DeletingTypedKeywordsLeavesAnEmptyEditor()
+        editor.Text = ""
+        For Each keyword In {"or", "from", "and"}
+            For Each c In keyword
+                Press(c)
+            Next
+            For Each c In keyword
+                Press(ChrW(8))
+            Next
+            Assert.Equal("", editor.Text)
+        Next
+    End Sub
+
+    ''' <summary>Colour of the last character, read from the Rtf: Mono's SelectionColor misreads it.</summary>
+    Private Function LastColor() As Integer
+        Dim table = Regex.Match(editor.Rtf, "\\colortbl ?([^}]*)").Groups(1).Value.Split(";"c)
+        Dim cf = Regex.Matches(editor.Rtf, "\\cf(\d+)").Cast(Of Match)().Last().Groups(1).Value
+        Dim rgb = Regex.Match(table(CInt(cf)), "\\red(\d+)\\green(\d+)\\blue(\d+)").Groups
+        Return Color.FromArgb(CInt(rgb(1).Value), CInt(rgb(2).Value), CInt(rgb(3).Value)).ToArgb()
+    End Function
+
+    <Fact>
+    Public Sub EditBeforeTheLastTokenRecoloursIt()
+        Type("select a from t where a = 1 x")
+        Assert.Equal(Color.Red.ToArgb(), LastColor())
+        editor.Select(editor.Text.Length - 1, 0)
+        editor.SelectedText = "or b = "
+        Application.DoEvents()
+        Assert.StartsWith("Parsing Successful in: ", lblParse.Text)
+        Assert.Equal(Color.Black.ToArgb(), LastColor())
+    End Sub
 End Class

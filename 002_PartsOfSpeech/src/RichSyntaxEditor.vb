@@ -72,28 +72,25 @@ Public Class RichSyntaxEditor
                 Me.SelectionColor = Color.Red
             ElseIf t.TerminalSymbol Is Nothing AndAlso Not ColorizedTerminalSymbolTokens.ContainsKey(t.Text.ToLower) Then
                 Me.Select(t.CharacterPosition, t.Length)
-                If Me.SelectionColor <> Color.Black OrElse Me.SelectionBackColor <> Color.White Then
-                    Me.SelectionColor = Color.Black
-                    Me.SelectionBackColor = Color.White
-                End If
+                Me.SelectionColor = Color.Black
+                Me.SelectionBackColor = Color.White
             ElseIf t.TerminalSymbol IsNot Nothing AndAlso Not ColorizedTerminalSymbolTokens.ContainsKey(t.Text.ToLower) Then
 
                 ' If the token holds any punctuation, its last character is taken as the mark. For
                 ' "are." (length 4), the key "are" gets its color on a gray back and the "." at
-                ' offset 3 gets a white back.
+                ' offset 3 stays black on a white back.
                 Dim myMatches As MatchCollection = Regex.Matches(t.Text, "\p{P}")
                 If myMatches.Count >= 1 AndAlso ColorizedTerminalSymbolTokens.ContainsKey(t.Text.ToLower.Substring(0, t.Length - 1)) Then
                     Me.Select(t.CharacterPosition, t.Length - 1)
                     Me.SelectionColor = ColorizedTerminalSymbolTokens(t.Text.ToLower.Substring(0, t.Length - 1))
                     Me.SelectionBackColor = Color.LightGray
                     Me.Select(t.CharacterPosition + t.Length - 1, 1)
+                    Me.SelectionColor = Color.Black
                     Me.SelectionBackColor = Color.White
                 Else
                     Me.Select(t.CharacterPosition, t.Length)
-                    If Me.SelectionColor <> Color.Black OrElse Me.SelectionBackColor <> Color.White Then
-                        Me.SelectionColor = Color.Black
-                        Me.SelectionBackColor = Color.White
-                    End If
+                    Me.SelectionColor = Color.Black
+                    Me.SelectionBackColor = Color.White
                 End If
             Else
                 ' Reached only when the lowercased text is a key, so the lookup cannot fail.
@@ -146,10 +143,8 @@ Public Class RichSyntaxEditor
             ProcessTokens(pNode.Tokens)
             RaiseEvent ParseComplete(String.Format(My.Resources.ParsingError, pNode.Errors(0)))
         End If
-        ' Collapses the selection back to the caret and resets its color so new typing does not
-        ' take on the last token's color.
+        ' Collapses the selection back to the caret.
         Me.Select(SelStart, 0)
-        Me.SelectionColor = Color.Black
         isPainted = True
     End Sub
 

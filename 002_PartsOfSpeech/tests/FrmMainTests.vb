@@ -1,6 +1,4 @@
 Imports Parts_Of_Speech
-Imports System.Text.RegularExpressions
-Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -138,6 +136,44 @@ Public Class FrmMainTests
             Replace(form, "All", "A11")
             Assert.True(Pump(Function() Status(form).StartsWith("Error: ")), Status(form))
             Assert.Equal("ffff0000", Fore(form, "11"))
+        End Using
+    End Sub
+
+    ' Types into the editor as the keyboard does, one WM_CHAR each (ChrW(8) is Backspace, vbCr
+    ' is Return).
+    Private Shared Sub Press(ByVal form As Form, ByVal keys As String)
+        Dim ed = Find(Of RichTextBox)(form, "txtEditor")
+        For Each c In keys
+            ed.WindowTarget.OnMessage(Message.Create(ed.Handle, &H102, New IntPtr(AscW(c)), IntPtr.Zero))
+            Application.DoEvents()
+        Next
+    End Sub
+
+    ' The mark of a new last line and of the line before stays plain, and a word that loses its
+    ' first letter at the end of the text turns plain.
+    <Fact>
+    Public Sub TypingAtTheEndRecoloursTheLastWordAndKeepsMarksPlain()
+        Using form = StartForm()
+            Dim ed = Find(Of RichTextBox)(form, "txtEditor")
+            ed.Select(ed.TextLength, 0)
+            Press(form, vbCr & "It was me.")
+            Assert.Equal(Pronoun, Fore(form, "me"))
+            Assert.Equal(Plain, Fore(form, ".", 3))
+            Assert.Equal(Plain, Fore(form, ".", 4))
+            Press(form, ChrW(8))
+            ed.Select(ed.TextLength - 1, 0)
+            Press(form, ChrW(8))
+            Assert.EndsWith("It was e", ed.Text)
+            Assert.Equal(Plain, Fore(form, " e"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeletingTypedWordLeavesAnEmptyEditor()
+        Using form = StartForm()
+            Find(Of RichTextBox)(form, "txtEditor").Text = ""
+            Press(form, "me" & ChrW(8) & ChrW(8))
+            Assert.Equal("", Find(Of RichTextBox)(form, "txtEditor").Text)
         End Using
     End Sub
 End Class
