@@ -544,6 +544,9 @@ namespace Infragistics.SyntaxParsing.Samples
         {
             if (!this.suspended)
                 this.SetModified(true);
+
+            if (this.findForm != null)
+                this.findForm.SetText(this.txtCode.Text, this.txtCode.SelectionStart);
         }
 
         private void txtCode_SelectionChanged(object sender, EventArgs e)

@@ -100,13 +100,16 @@ namespace Infragistics.SyntaxParsing.Samples
         }
 
         /// <summary>
-        /// Runs on the worker thread. lastResult is written here without the lock and read later on
-        /// the UI thread.
+        /// Runs on the worker thread, locking the importer that the editor also compiles with when
+        /// it closes. lastResult is read later on the UI thread.
         /// </summary>
         protected override object Parse(string text)
         {
-            this.lastResult = this.importer.Load(text);
-            return importer.Tokens;
+            lock (this.importer)
+            {
+                this.lastResult = this.importer.Load(text);
+                return importer.Tokens;
+            }
         }
 
         private void HighlightTokens(List<StatementToken> tokens, StringBuilder sb)
@@ -131,6 +134,7 @@ namespace Infragistics.SyntaxParsing.Samples
                 else if (nonTerminalSymbolToken != null)
                     text = nonTerminalSymbolToken.NonTerminalSymbol.Name;
 
+                this.NoteRun(token.CharacterPosition, text, this.colorScheme.GetColor(colorId));
                 text = TextHighlighter.EscapeForRtf(text);
 
                 sb.Append(text);

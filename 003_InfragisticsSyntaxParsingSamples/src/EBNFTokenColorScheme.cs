@@ -294,6 +294,16 @@ namespace Infragistics.SyntaxParsing.Samples
 
             return 0;
         }
+
+        /// <summary>
+        /// Returns the colour of a colour-table id, or Color.Empty for 0 (the text box's colour).
+        /// </summary>
+        internal Color GetColor(int colorId)
+        {
+            Color color;
+            this.colorTable.TryGetValue(colorId, out color);
+            return color;
+        }
 		#endregion  // Public
 
 		#region Generates the color table that maps colors to statement tokens, where it's indices represents the colorID.

@@ -266,7 +266,7 @@ namespace Infragistics.SyntaxParsing.Samples
             int idx;
             string text;
             TerminalSymbol terminal;
-            Color color;
+            Color color = Color.Empty;
             SymbolGroup group;
 
             foreach (var t in tokens)
@@ -301,6 +301,7 @@ namespace Infragistics.SyntaxParsing.Samples
                 if (idx >= 0)
                     sb.Append(String.Format("{{\\cf{0} ", idx));
 
+                this.NoteRun(t.CharacterPosition, text, idx > 0 ? color : Color.Empty);
                 text = TextHighlighter.EscapeForRtf(text);
 
                 sb.Append(text);

@@ -55,6 +55,11 @@ namespace Infragistics.SyntaxParsing.Samples
         private bool isDisposing;
         private bool textChanged ;
         private string currentText;
+        /// <summary>
+        /// The colours of the one-character runs of the Rtf being built, by position. Mono's RTF
+        /// reader gives such a run the colour of the run before it, so they are coloured again.
+        /// </summary>
+        private Dictionary<int, Color> singleCharacterRuns = new Dictionary<int, Color>();
 
         #endregion //Member Variables
         
@@ -310,6 +315,12 @@ namespace Infragistics.SyntaxParsing.Samples
             int selStart = textBox.SelectionStart;
             int selLength = textBox.SelectionLength;
             HighlightTextCore();
+            foreach (KeyValuePair<int, Color> run in this.singleCharacterRuns)
+            {
+                textBox.Select(run.Key, 1);
+                textBox.SelectionColor = run.Value;
+            }
+            this.singleCharacterRuns.Clear();
             textBox.Select(selStart, selLength);
             this.HScrollPos = hScrollPos;
             this.VScrollPos = vScrollPos;
@@ -351,6 +362,21 @@ namespace Infragistics.SyntaxParsing.Samples
         }
 
         #endregion //Underline
+
+        #region NoteRun
+
+        /// <summary>
+        /// Notes a run of text written to the Rtf in <paramref name="color"/> (empty for the text
+        /// box's own), to colour it again if it is one character. Whitespace shows no colour (and a
+        /// line break passes its colour to the next line).
+        /// </summary>
+        protected void NoteRun(int position, string text, Color color)
+        {
+            if (text.Length == 1 && !char.IsWhiteSpace(text, 0))
+                this.singleCharacterRuns[position] = color.IsEmpty ? textBox.ForeColor : color;
+        }
+
+        #endregion //NoteRun
 
         #region Unicode
 
@@ -405,7 +431,9 @@ namespace Infragistics.SyntaxParsing.Samples
                     System.Threading.Thread.Sleep(REFRESH_INTERVAL);
                 else
                 {
-                    object parsed = Parse(text);
+                    // Parsed as the box holds it once recoloured: the RTF gives "\n" for each CRLF,
+                    // which Mono's Text keeps.
+                    object parsed = Parse(text.Replace("\r\n", "\n"));
                     lock (lockObject)
                     {
                         // Newer text is pending. The stale result is discarded and the loop parses
@@ -531,7 +559,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
         /// <summary>
         /// Backslash is escaped first so the escapes added for braces are not doubled. CRLF is
-        /// replaced before a lone LF so it yields only one \par.
+        /// made a lone LF first so it yields only one \par.
         /// </summary>
         internal static String EscapeForRtf(String value)
         {
@@ -541,7 +569,7 @@ namespace Infragistics.SyntaxParsing.Samples
             value = value.Replace("\\", "\\\\");
             value = value.Replace("{", "\\{");
             value = value.Replace("}", "\\}");
-            value = value.Replace("\r\n", "\\par\n");
+            value = value.Replace("\r\n", "\n");
             value = value.Replace("\n", "\\par\n");
 
             return value;

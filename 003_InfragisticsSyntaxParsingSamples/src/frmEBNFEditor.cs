@@ -188,10 +188,16 @@ namespace Infragistics.SyntaxParsing.Samples
 
             // ShowDialog is modal, so the code below runs only after the editor window has closed.
             this.ShowDialog(mainForm);
-            result = this.lastResult;
 
-            if (grammar != null && result != null && result.Success)
-                grammar.InitializeFrom(this.importer.Grammar);
+            // The last background compile may be of older text, so the text as it stands is
+            // compiled; the lock keeps the highlighter's worker thread off the importer meanwhile.
+            lock (this.importer)
+            {
+                result = this.lastResult = this.importer.Load(this.txtCode.Text);
+
+                if (grammar != null && result != null && result.Success)
+                    grammar.InitializeFrom(this.importer.Grammar);
+            }
         }
         #endregion //ActiveX	
 

@@ -61,7 +61,8 @@ namespace Infragistics.SyntaxParsing.Samples
 		public event ReplaceAllHandler ReplaceAll = null;
 
 		/// <summary>
-		/// A copy of the editor text taken in ShowMe. All searching runs against this copy.
+		/// A copy of the editor text taken in ShowMe and kept current by SetText. All searching
+		/// runs against this copy.
 		/// </summary>
 		private string text = null;
 		/// <summary>
@@ -119,6 +120,19 @@ namespace Infragistics.SyntaxParsing.Samples
 			// The dialog is reused between calls and shown only if hidden.
 			if ( this.Visible == false )
 				this.Show( owner );
+		}
+
+		/// <summary>
+		/// Takes the editor text as it stands after an edit, so that searching goes on in it from
+		/// the caret. Text that did not change (recolouring) keeps the search position.
+		/// </summary>
+		internal void SetText( string text, int currentPos )
+		{
+			if ( text == this.text )
+				return;
+
+			this.text = text;
+			this.currentPos = currentPos;
 		}
 
 		private bool MatchCase

@@ -28,7 +28,6 @@ namespace Infragistics.SyntaxParsing.Samples
         private string grammarFilename = null;
         private ParseTreeTextHighlighter highlighter = null;
         private ParseTree lastParseTree = null;
-        private Dictionary<TerminalSymbol, Color> colorTable = null;
         private Stopwatch highlightStopwatch = new Stopwatch();
 
         #endregion //Private Members
@@ -237,8 +236,7 @@ namespace Infragistics.SyntaxParsing.Samples
                 this.highlighter.SwitchContext += new ContextSwitchEventHandler(this.highlighter_SwitchContext);
             }
 
-            this.colorTable = this.CreateColorTable();
-            this.highlighter.AssignColorTables(this.colorTable, null);
+            this.highlighter.AssignColorTables(this.CreateColorTable(), null);
             this.highlighter.HighlightText();
 
             this.Text = string.IsNullOrEmpty(this.grammar.Name) ? APP_NAME : string.Format("{0} - {1}", APP_NAME, this.grammar.Name);
@@ -279,28 +277,6 @@ namespace Infragistics.SyntaxParsing.Samples
             return true;
         }
 
-        /// <summary>
-        /// Mono's RTF reader gives a one-character run the colour of the run before it, so
-        /// one-character tokens are coloured again (still inside the highlighter's lock).
-        /// </summary>
-        private void ColorSingleCharacterTokens(ParseTree parseTree)
-        {
-            Color color;
-
-            foreach (ParseTreeTokenBase token in parseTree.Tokens)
-            {
-                // Whitespace shows no colour (and a line break passes its colour to the next line).
-                if (token.Length != 1 || char.IsWhiteSpace(token.Text, 0))
-                    continue;
-
-                if (token.TerminalSymbol == null || !this.colorTable.TryGetValue(token.TerminalSymbol, out color))
-                    color = this.txtCode.ForeColor;
-
-                this.txtCode.Select(token.CharacterPosition, 1);
-                this.txtCode.SelectionColor = color;
-            }
-        }
-
         #endregion //Grammar
 
         #region Highlighter events
@@ -322,7 +298,6 @@ namespace Infragistics.SyntaxParsing.Samples
         {
             this.lastParseTree = e.ParseTree;
             this.parseTreeToolStripMenuItem.Enabled = true;
-            this.ColorSingleCharacterTokens(e.ParseTree);
 
             List<IErrorToken> errors = new List<IErrorToken>();
             foreach (ErrorToken error in e.ParseTree.Errors)

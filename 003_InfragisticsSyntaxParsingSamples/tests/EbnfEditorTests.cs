@@ -158,6 +158,19 @@ namespace Infragistics.SyntaxParsing.Samples.Tests
         }
 
         [Fact]
+        public void OneCharacterTokens_ShowTheirSchemeColours_NotThoseOfTheTokensBefore()
+        {
+            this.Edit((editor, code) =>
+            {
+                string text = code.Text;
+                AssertColor(Color.Black, code, text.IndexOf("program =") + 8);
+                AssertColor(Color.Black, code, text.IndexOf("assignment | print") + 11);
+                AssertColor(Color.Black, code, text.IndexOf("identifier, ") + 10);
+                AssertColor(Color.Black, code, text.IndexOf("statement };") + 11);
+            });
+        }
+
+        [Fact]
         public void GoToDefinition_SelectsTheDeclaration_RuleTreeShowsTheNonTerminal()
         {
             string title = null;
@@ -305,26 +318,34 @@ namespace Infragistics.SyntaxParsing.Samples.Tests
             Assert.True(File.GetAttributes(backup + "1").HasFlag(FileAttributes.ReadOnly));
         }
 
+        // Puts text into the main window and counts the errors of its parse.
+        private int ErrorsIn(string text)
+        {
+            Ui.Find<RichTextBox>(this.form).Text = text;
+            Func<ParseTree> tree = () => Ui.Field<ParseTree>(this.form, "lastParseTree");
+            Assert.True(Ui.WaitFor(() => tree() != null && string.Concat(tree().Tokens.Select(t => t.Text)) == text), "The text was not parsed.");
+            return tree().Errors.Count;
+        }
+
         [Fact]
         public void Closing_AfterASuccessfulCompile_MakesTheMainWindowParseWithTheEditedGrammar()
         {
-            Func<string, int> errorsIn = text =>
-            {
-                Ui.Find<RichTextBox>(this.form).Text = text;
-                Func<ParseTree> tree = () => Ui.Field<ParseTree>(this.form, "lastParseTree");
-                Assert.True(Ui.WaitFor(() => tree() != null && string.Concat(tree().Tokens.Select(t => t.Text)) == text), "The text was not parsed.");
-                return tree().Errors.Count;
-            };
-
             // A script that does not compile leaves the grammar as it was.
             this.Edit((editor, code) =>
                 Compile(editor, () => code.Text = code.Text.Replace("\"print\"", "\"show\"") + "broken ="));
-            Assert.Equal(0, errorsIn("print 1;"));
+            Assert.Equal(0, this.ErrorsIn("print 1;"));
 
             this.Edit((editor, code) =>
                 Compile(editor, () => code.Text = code.Text.Replace("\"print\"", "\"show\"")));
-            Assert.Equal(0, errorsIn("show 1;"));
-            Assert.NotEqual(0, errorsIn("print 1;"));
+            Assert.Equal(0, this.ErrorsIn("show 1;"));
+            Assert.NotEqual(0, this.ErrorsIn("print 1;"));
+        }
+
+        [Fact]
+        public void Closing_RightAfterAnEdit_HandsBackTheGrammarOfTheTextAsItStands()
+        {
+            this.Edit((editor, code) => code.Text = code.Text.Replace("\"print\"", "\"show\""));
+            Assert.Equal(0, this.ErrorsIn("show 1;"));
         }
     }
 }

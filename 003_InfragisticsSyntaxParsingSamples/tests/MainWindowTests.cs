@@ -262,6 +262,22 @@ namespace Infragistics.SyntaxParsing.Samples.Tests
         }
 
         [Fact]
+        public void FindNextAndReplace_AfterAnEdit_ActOnTheTextAsItStands()
+        {
+            this.Code.Text = "foo = 1;\nprint foo;\nbar = foo + 2;";
+            this.Code.Select(0, 0);
+            this.Click("replace");
+            frmFind find = Application.OpenForms.OfType<frmFind>().Single();
+            Ui.Find<TextBox>(find, t => t.Name == "txtReplace").Text = "baz";
+
+            this.Code.SelectedText = "zz ";
+            Ui.Find<Button>(find, b => b.Name == "cmdFindNext").PerformClick();
+            Assert.Equal(new[] { 3, 3 }, new[] { this.Code.SelectionStart, this.Code.SelectionLength });
+            Ui.Find<Button>(find, b => b.Name == "cmdReplace").PerformClick();
+            Assert.Equal("zz baz = 1;\nprint foo;\nbar = foo + 2;", this.Code.Text);
+        }
+
+        [Fact]
         public void Find_OfMissingText_SaysSoInTheStatusStrip()
         {
             this.Code.Text = "one two";
@@ -305,6 +321,24 @@ namespace Infragistics.SyntaxParsing.Samples.Tests
 
             this.Click("exit");
             Assert.True(Ui.WaitFor(() => !this.form.Visible, 2000), "Exit left the window open.");
+        }
+
+        [Fact]
+        public void OpenFile_WithCrLfLineEnds_ShowsEachLineOnce_AndSavesThem()
+        {
+            string file = Path.Combine(this.folder, "crlf.txt");
+            string copy = Path.Combine(this.folder, "copy.txt");
+            File.WriteAllText(file, "a = 1;\r\nprint a;\r\nb = ;\r\n");
+            this.OpenGrammar(GrammarFile);
+
+            this.ClickInto("open", Dialog.IsFileDialog, Dialog.ChooseFile(file));
+            Assert.True(Ui.WaitFor(() => this.Errors.Length == 1), "The error was not listed.");
+            ListViewItem error = this.Errors[0];
+            Assert.Equal(new[] { "3", "5" }, new[] { error.SubItems[0].Text, error.SubItems[1].Text });
+            Assert.Contains("line 3, column 5", error.SubItems[2].Text);
+
+            this.ClickInto("saveas", Dialog.IsFileDialog, Dialog.ChooseFile(copy));
+            Assert.Equal(new[] { "a = 1;", "print a;", "b = ;" }, File.ReadAllLines(copy));
         }
 
         [Fact]

@@ -1,5 +1,6 @@
 /*
- * Stand-in for the few user32 calls that 003's TextHighlighter makes (see stubs/README).
+ * Stand-in for the few user32 calls that 003's TextHighlighter makes (see the README's section
+ * "Stand-ins in `stubs/`").
  * Mono maps "user32" and "user32.dll" to this library through SyntaxParsingSamples.exe.config.
  * It renders nothing: it only keeps the state the callers read back.
  *
