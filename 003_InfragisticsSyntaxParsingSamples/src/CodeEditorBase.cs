@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Windows.Forms;
 
 namespace Infragistics.SyntaxParsing.Samples
@@ -460,7 +461,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
         private void findForm_ReplaceAll(object sender, ReplaceEventArgsBase e)
         {
-            this.txtCode.Text = this.txtCode.Text.Replace(e.FindText, e.ReplaceText);
+            this.txtCode.Text = Regex.Replace(this.txtCode.Text, Regex.Escape(e.FindText), e.ReplaceText.Replace("$", "$$"), this.findForm.MatchCase ? RegexOptions.None : RegexOptions.IgnoreCase | RegexOptions.CultureInvariant);
         }
 
         #endregion //Find and Replace

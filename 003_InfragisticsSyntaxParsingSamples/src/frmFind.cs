@@ -1,6 +1,7 @@
 using System;
 using System.ComponentModel;
 using System.Collections.Generic;
+using System.Text.RegularExpressions;
 using System.Windows.Forms;
 
 namespace Infragistics.SyntaxParsing.Samples
@@ -66,7 +67,8 @@ namespace Infragistics.SyntaxParsing.Samples
 		/// </summary>
 		private string text = null;
 		/// <summary>
-		/// Index where the next search starts: just past the last match, or 0 after wrapping.
+		/// Index where the next search starts: just past the last match, or 0 after wrapping or
+		/// Replace All.
 		/// </summary>
 		private int currentPos = 0;
 
@@ -135,7 +137,7 @@ namespace Infragistics.SyntaxParsing.Samples
 			this.currentPos = currentPos;
 		}
 
-		private bool MatchCase
+		internal bool MatchCase
 		{
 			get
 			{
@@ -174,7 +176,7 @@ namespace Infragistics.SyntaxParsing.Samples
 			int currentPos = this.currentPos;
 			int pos = this._FindNext(currentPos, true);
 
-			return pos != currentPos;
+			return pos >= 0;
 		}
 
 		/// <summary>
@@ -283,11 +285,12 @@ namespace Infragistics.SyntaxParsing.Samples
 			if ( string.IsNullOrEmpty( textToReplaceWith ) )
 				return;
 
-			// replace all
-			this.text = this.text.Replace( textToFind, textToReplaceWith );
+			// replace all, matching as Find does; the search starts again at the top of the new text
+			this.text = Regex.Replace( this.text, Regex.Escape( textToFind ), textToReplaceWith.Replace( "$", "$$" ), this.MatchCase ? RegexOptions.None : RegexOptions.IgnoreCase | RegexOptions.CultureInvariant );
+			this.currentPos = 0;
 			
-			// The copy is already replaced, case-sensitively, before listeners hear of it. Without
-			// a subscriber only the copy changes.
+			// The copy is already replaced before listeners hear of it. Without a subscriber only
+			// the copy changes.
 			if ( this.ReplaceAll != null )
 			{
 				ReplaceEventArgsBase		args = new ReplaceEventArgsBase( textToFind, textToReplaceWith );

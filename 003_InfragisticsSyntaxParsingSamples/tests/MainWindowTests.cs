@@ -223,7 +223,7 @@ namespace Infragistics.SyntaxParsing.Samples.Tests
         [Fact]
         public void FindReplaceAndReplaceAll_ActOnTheText_CopyAndPasteToo()
         {
-            this.Code.Text = "one two one two";
+            this.Code.Text = "One two one two";
             this.Code.Select(0, 0);
 
             this.Click("find");
@@ -241,7 +241,7 @@ namespace Infragistics.SyntaxParsing.Samples.Tests
             Ui.Find<TextBox>(find, t => t.Name == "txtReplace").Text = "2";
             Ui.Find<Button>(find, b => b.Name == "cmdFindNext").PerformClick();
             Ui.Find<Button>(find, b => b.Name == "cmdReplace").PerformClick();
-            Assert.Equal("one 2 one two", this.Code.Text);
+            Assert.Equal("One 2 one two", this.Code.Text);
 
             Ui.Find<Button>(find, b => b.Name == "cmdFindNext").PerformClick();
             Assert.Equal("two", this.Code.SelectedText);
@@ -287,6 +287,7 @@ namespace Infragistics.SyntaxParsing.Samples.Tests
             Ui.Find<Button>(find, b => b.Name == "cmdFindNext").PerformClick();
 
             this.AssertStatus("'three' was not found.");
+            Assert.False(find.FindNext());
         }
 
         [Fact]
