@@ -101,7 +101,7 @@ namespace Infragistics.SyntaxParsing.Samples
         /// If <see cref="System.Drawing.Color.Empty"/> is assiged then the color will be based on the color sheme settings of the Windows environment in which the text box is rendered.
         /// </para>
         /// </remarks>
-        public Color RepetitionBlockOpeningSymbolForeColor { get; set; }
+        public Color RepetitionBlockOpeningSymbolForeColor { get { return this.RepetitionBlockSymbolForeColor; } set { this.RepetitionBlockSymbolForeColor = value; } }
 
         /// <summary>
         /// (Optional) Gets or sets the foreground color of the from the <see cref="GrammarNotation.RepetitionBlockOpeningSymbol"/>.

@@ -204,6 +204,7 @@ namespace Infragistics.SyntaxParsing.Samples
         {
             if (disposing)
             {
+                this.keyPressTimer.Dispose();
             }
 
             base.Dispose(disposing);

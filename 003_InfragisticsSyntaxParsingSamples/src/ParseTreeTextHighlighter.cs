@@ -298,7 +298,7 @@ namespace Infragistics.SyntaxParsing.Samples
                         this.idTable.TryGetValue(color, out idx);
                 }
 
-                if (idx >= 0)
+                if (idx > 0)
                     sb.Append(String.Format("{{\\cf{0} ", idx));
 
                 this.NoteRun(t.CharacterPosition, text, idx > 0 ? color : Color.Empty);

@@ -525,7 +525,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
         /// <summary>
         /// Runs on a thread-pool thread, so HighlightText is marshalled to the UI. The timer is
-        /// then stopped until the next edit.
+        /// stopped first, until the next edit, so that an edit made meanwhile arms it again.
         /// </summary>
         private void OnTimerTick(object state)
         {
@@ -533,8 +533,8 @@ namespace Infragistics.SyntaxParsing.Samples
             if (this.isDisposing)
                 return;
 
-            textBox.Invoke(new MethodInvoker(HighlightText));
             timer.Change(-1,REFRESH_INTERVAL);
+            textBox.Invoke(new MethodInvoker(HighlightText));
         }
 
         #endregion //OnTimerTick	

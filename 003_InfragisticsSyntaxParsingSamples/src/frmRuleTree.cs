@@ -128,7 +128,7 @@ namespace Infragistics.SyntaxParsing.Samples
 					
 					if ( nonTerminalSymbol != null )
 					{
-						alreadyProcessed.Add( nonTerminalSymbol, null );
+						alreadyProcessed[ nonTerminalSymbol ] = null;
 						AddNodes( node.Nodes, nonTerminalSymbol.Rules, alreadyProcessed );
 					}
 				}
