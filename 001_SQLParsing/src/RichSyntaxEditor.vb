@@ -99,6 +99,7 @@ Public Class RichSyntaxEditor
     End Sub
 
     Protected Overrides Sub OnTextChanged(ByVal e As System.EventArgs)
+        MyBase.OnTextChanged(e)
 
         ' ProcessTokens moves the selection, so the caret is saved here and restored at the end.
         Dim PosBefore As Integer = Me.SelectionStart

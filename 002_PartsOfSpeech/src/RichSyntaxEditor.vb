@@ -121,6 +121,7 @@ Public Class RichSyntaxEditor
     End Sub
 
     Protected Overrides Sub OnTextChanged(ByVal e As System.EventArgs)
+        MyBase.OnTextChanged(e)
         Dim SelStart As Integer = Me.SelectionStart
 
         ' for every change we must reparse and reset the text box parameters.
