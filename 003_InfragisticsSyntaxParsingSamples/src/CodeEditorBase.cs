@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Text;
-using System.Text.RegularExpressions;
 using System.Windows.Forms;
 
 namespace Infragistics.SyntaxParsing.Samples
@@ -461,7 +460,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
         private void findForm_ReplaceAll(object sender, ReplaceEventArgsBase e)
         {
-            this.txtCode.Text = Regex.Replace(this.txtCode.Text, Regex.Escape(e.FindText), e.ReplaceText.Replace("$", "$$"), this.findForm.MatchCase ? RegexOptions.None : RegexOptions.IgnoreCase | RegexOptions.CultureInvariant);
+            this.txtCode.Text = this.findForm.ReplaceAllIn(this.txtCode.Text, e.FindText, e.ReplaceText);
         }
 
         #endregion //Find and Replace

@@ -137,7 +137,7 @@ namespace Infragistics.SyntaxParsing.Samples
 			this.currentPos = currentPos;
 		}
 
-		internal bool MatchCase
+		private bool MatchCase
 		{
 			get
 			{
@@ -285,8 +285,8 @@ namespace Infragistics.SyntaxParsing.Samples
 			if ( string.IsNullOrEmpty( textToReplaceWith ) )
 				return;
 
-			// replace all, matching as Find does; the search starts again at the top of the new text
-			this.text = Regex.Replace( this.text, Regex.Escape( textToFind ), textToReplaceWith.Replace( "$", "$$" ), this.MatchCase ? RegexOptions.None : RegexOptions.IgnoreCase | RegexOptions.CultureInvariant );
+			// replace all; the search starts again at the top of the new text
+			this.text = this.ReplaceAllIn( this.text, textToFind, textToReplaceWith );
 			this.currentPos = 0;
 			
 			// The copy is already replaced before listeners hear of it. Without a subscriber only
@@ -296,6 +296,15 @@ namespace Infragistics.SyntaxParsing.Samples
 				ReplaceEventArgsBase		args = new ReplaceEventArgsBase( textToFind, textToReplaceWith );
 				this.ReplaceAll( this, args );
 			}
+		}
+
+		/// <summary>
+		/// Replaces every occurrence of <paramref name="textToFind"/> in <paramref name="text"/> as
+		/// Find matches it: ignoring case unless Match case is checked.
+		/// </summary>
+		internal string ReplaceAllIn( string text, string textToFind, string textToReplaceWith )
+		{
+			return Regex.Replace( text, Regex.Escape( textToFind ), textToReplaceWith.Replace( "$", "$$" ), this.MatchCase ? RegexOptions.None : RegexOptions.IgnoreCase | RegexOptions.CultureInvariant );
 		}
 
 		/// <summary>
