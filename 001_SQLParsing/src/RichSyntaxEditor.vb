@@ -8,7 +8,7 @@ Imports System.Windows.Forms
 Public Class RichSyntaxEditor
     Inherits RichTextBox
 
-    Dim gmar As New Grammar
+    Dim grammar As New Grammar
     Private Const WM_PAINT As Integer = 15
 
     Public Sub New()
@@ -42,14 +42,14 @@ Public Class RichSyntaxEditor
     End Property
 
     Public Event ParseComplete(ByVal output As String)
-    Public Event CusorPositionChanged As CursorPositionChangedEventHandler
+    Public Event CursorPositionChanged As CursorPositionChangedEventHandler
 
 
     ''' <summary>
     ''' Import errors only show a warning, and later parses still use this grammar.
     ''' </summary>
     Public Sub ImportGrammar(ByVal GrammarDefinition As String)
-        Dim result = gmar.Import(GrammarDefinition, GrammarDefinitionFormat.EBNF)
+        Dim result = grammar.Import(GrammarDefinition, GrammarDefinitionFormat.EBNF)
 
         If result.Errors.Count > 0 Then
             MessageBox.Show(My.Resources.ErrorImportMessage, My.Resources.ErrorImportTitle, MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -104,7 +104,7 @@ Public Class RichSyntaxEditor
         ' ProcessTokens moves the selection, so the caret is saved here and restored at the end.
         Dim PosBefore As Integer = Me.SelectionStart
 
-        RaiseEvent CusorPositionChanged(String.Format(My.Resources.CursorPosition, (1 + Me.GetLineFromCharIndex(PosBefore)), _
+        RaiseEvent CursorPositionChanged(String.Format(My.Resources.CursorPosition, (1 + Me.GetLineFromCharIndex(PosBefore)), _
                                                       PosBefore - Me.GetFirstCharIndexFromLine(GetLineFromCharIndex(PosBefore)) + 1))
         ' Nothing To Parse so we just return
         If Me.Text.Length = 0 Then
@@ -113,15 +113,15 @@ Public Class RichSyntaxEditor
         Else
             isPainted = False
         End If
-        Dim tree = gmar.Parse(Me.Text)
+        Dim tree = grammar.Parse(Me.Text)
 
         If Not tree.Nodes Is Nothing AndAlso tree.Errors.Count = 0 Then
-            ' The reported time covers only the colouring, not gmar.Parse.
-            Dim d2 As DateTime = Now
+            ' The reported time covers only the colouring, not grammar.Parse.
+            Dim startTime As DateTime = Now
             ProcessTokens(tree.Tokens)
 
-            Dim d3 As DateTime = Now
-            Dim diff As TimeSpan = (d3 - d2)
+            Dim endTime As DateTime = Now
+            Dim diff As TimeSpan = (endTime - startTime)
             RaiseEvent ParseComplete(String.Format(My.Resources.ParsingSuccess, diff))
             OnSelectionChanged(New EventArgs)
         Else
@@ -138,7 +138,7 @@ Public Class RichSyntaxEditor
         ' This skips the selection changes raised while tokens are being recoloured.
         If Not isPainted Then Exit Sub
         Dim PosBefore As Integer = Me.SelectionStart
-        RaiseEvent CusorPositionChanged(String.Format(My.Resources.CursorPosition, (1 + Me.GetLineFromCharIndex(PosBefore)), _
+        RaiseEvent CursorPositionChanged(String.Format(My.Resources.CursorPosition, (1 + Me.GetLineFromCharIndex(PosBefore)), _
                                     PosBefore - Me.GetFirstCharIndexFromLine(GetLineFromCharIndex(PosBefore)) + 1))
     End Sub
 

@@ -6,7 +6,7 @@ Public Class frmMain
 
         ' Handlers are attached before the first parse below so its result and cursor position
         ' reach the labels.
-        AddHandler txtEditor.CusorPositionChanged, AddressOf txtEditor_CusorPositionChanged
+        AddHandler txtEditor.CursorPositionChanged, AddressOf txtEditor_CursorPositionChanged
         AddHandler txtEditor.ParseComplete, AddressOf txtEditor_ParseComplete
 
         ' Keys must be lowercase because tokens are looked up lowercased, and Add throws if a key
@@ -32,7 +32,7 @@ Public Class frmMain
         Me.lblRealTimeParsing.Text = output
     End Sub
 
-    Private Sub txtEditor_CusorPositionChanged(ByVal output As String)
+    Private Sub txtEditor_CursorPositionChanged(ByVal output As String)
         Me.lblCursorPosition.Text = output
     End Sub
 

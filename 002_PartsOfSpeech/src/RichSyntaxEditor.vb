@@ -9,7 +9,7 @@ Imports Infragistics.SyntaxParsing
 Public Class RichSyntaxEditor
     Inherits System.Windows.Forms.RichTextBox
 
-    Dim gmar As New Infragistics.SyntaxParsing.Grammar
+    Dim grammar As New Infragistics.SyntaxParsing.Grammar
     Private Const WM_PAINT As Integer = &HF
 
     ' This is a dictionary that will hold the items that we wish to colorize, it also stores the color that we wish to assign as the value of the dictionary entry.
@@ -45,11 +45,11 @@ Public Class RichSyntaxEditor
 
     ' this is an event raised when the analysis of the code is done, it will pass the result set for the client to process as needed.
     Public Event ParseComplete(ByVal output As String)
-    Public Event CusorPositionChanged As CursorPositionChangedEventHandler
+    Public Event CursorPositionChanged As CursorPositionChangedEventHandler
 
     ' we import the grammar from text.
     Public Sub ImportGrammar(ByVal GrammarDefinition As String)
-        Dim Result As Infragistics.SyntaxParsing.Importing.ImportResult = gmar.Import(GrammarDefinition, Infragistics.SyntaxParsing.GrammarDefinitionFormat.Ebnf)
+        Dim Result As Infragistics.SyntaxParsing.Importing.ImportResult = grammar.Import(GrammarDefinition, Infragistics.SyntaxParsing.GrammarDefinitionFormat.Ebnf)
         If Result.Errors.Count > 0 Then
             MessageBox.Show(My.Resources.ErrorImportMessage, My.Resources.ErrorImportTitle, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End If
@@ -125,24 +125,24 @@ Public Class RichSyntaxEditor
         Dim SelStart As Integer = Me.SelectionStart
 
         ' for every change we must reparse and reset the text box parameters.
-        RaiseEvent CusorPositionChanged(String.Format(My.Resources.CursorPosition, Me.GetLineFromCharIndex(SelStart) + 1, SelStart - Me.GetFirstCharIndexFromLine(Me.GetLineFromCharIndex(SelStart)) + 1))
+        RaiseEvent CursorPositionChanged(String.Format(My.Resources.CursorPosition, Me.GetLineFromCharIndex(SelStart) + 1, SelStart - Me.GetFirstCharIndexFromLine(Me.GetLineFromCharIndex(SelStart)) + 1))
         ' Empty text leaves before painting is turned off, so isPainted never stays False, and the
         ' parse label keeps its last message.
         If Me.Text.Length = 0 Then Exit Sub
 
         isPainted = False
-        Dim pNode As ParseTree = gmar.Parse(Text)
-        If Not pNode.Nodes Is Nothing AndAlso pNode.Errors.Count = 0 Then
-            ' The measured span covers only ProcessTokens; gmar.Parse has already run.
+        Dim tree As ParseTree = grammar.Parse(Text)
+        If Not tree.Nodes Is Nothing AndAlso tree.Errors.Count = 0 Then
+            ' The measured span covers only ProcessTokens; grammar.Parse has already run.
             Dim start As DateTime = DateTime.Now
-            ProcessTokens(pNode.Tokens)
+            ProcessTokens(tree.Tokens)
             Dim stop_time As DateTime = DateTime.Now
             Dim ts As System.TimeSpan = stop_time.Subtract(start)
             RaiseEvent ParseComplete(String.Format(My.Resources.ParsingSuccess, ts))
             OnSelectionChanged(New EventArgs)
         Else
-            ProcessTokens(pNode.Tokens)
-            RaiseEvent ParseComplete(String.Format(My.Resources.ParsingError, pNode.Errors(0)))
+            ProcessTokens(tree.Tokens)
+            RaiseEvent ParseComplete(String.Format(My.Resources.ParsingError, tree.Errors(0)))
         End If
         ' Collapses the selection back to the caret.
         Me.Select(SelStart, 0)
@@ -155,7 +155,7 @@ Public Class RichSyntaxEditor
         If Not isPainted Then Exit Sub
 
         Dim SelStart As Integer = Me.SelectionStart
-        RaiseEvent CusorPositionChanged(String.Format(My.Resources.CursorPosition, Me.GetLineFromCharIndex(SelStart) + 1, SelStart - Me.GetFirstCharIndexFromLine(Me.GetLineFromCharIndex(SelStart)) + 1))
+        RaiseEvent CursorPositionChanged(String.Format(My.Resources.CursorPosition, Me.GetLineFromCharIndex(SelStart) + 1, SelStart - Me.GetFirstCharIndexFromLine(Me.GetLineFromCharIndex(SelStart)) + 1))
     End Sub
 
 End Class

@@ -20,7 +20,7 @@ Public Class frmMain
 
     Private Sub frmMain_Load(ByVal sender As Object, ByVal e As System.EventArgs)
         ' when the frame loads we add events handlers to the editor so we can handle the events and perform certain functionallity based on the events that are fired.
-        AddHandler txtEditor.CusorPositionChanged, AddressOf txtEditor_CusorPositionChanged
+        AddHandler txtEditor.CursorPositionChanged, AddressOf txtEditor_CursorPositionChanged
         AddHandler txtEditor.ParseComplete, AddressOf txtEditor_ParseComplete
 
         ' we add the tokens to color, this way when the editor is parsed they will be highlighted accordingly.
@@ -45,7 +45,7 @@ Public Class frmMain
     End Sub
 
     ' We capture this event so we can display the location of the cursor.
-    Private Sub txtEditor_CusorPositionChanged(ByVal output As String)
+    Private Sub txtEditor_CursorPositionChanged(ByVal output As String)
         lblCursorPosition.Text = output
     End Sub
 
