@@ -32,7 +32,7 @@ namespace Infragistics.SyntaxParsing.Samples
             : base(textBox)
         {
             if (importer == null)
-                throw new ArgumentNullException("textBox");
+                throw new ArgumentNullException("importer");
 
             this.importer = importer;
 

@@ -355,7 +355,7 @@ namespace Infragistics.SyntaxParsing.Samples
             {
                 // A custom colour wins over the default, and kinds where both are Color.Empty get
                 // no id at all.
-                color = !colorPair.Color1.IsEmpty ? colorPair.Color1 : colorPair.Color2;
+                color = !colorPair.CustomColor.IsEmpty ? colorPair.CustomColor : colorPair.DefaultColor;
                 if (!color.IsEmpty)
                 {
                     this.tokenTable.Add(colorPair.TokenType, colorId);
@@ -498,7 +498,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
         #region ColorPair Class
         /// <summary>
-        /// Holds a token kind with its custom colour (Color1) and its default colour (Color2).
+        /// Holds a token kind with its custom colour and its default colour.
         /// </summary>
         private class ColorPair
         {
@@ -509,22 +509,22 @@ namespace Infragistics.SyntaxParsing.Samples
             public StatementTokenType TokenType { get; set; }
             #endregion  // TokenType
 
-            #region Color1
-            public Color Color1 { get; set; }
-            #endregion  // Color1
+            #region CustomColor
+            public Color CustomColor { get; set; }
+            #endregion  // CustomColor
 
-            #region Color2
-            public Color Color2 { get; set; }
-            #endregion  // Color2
+            #region DefaultColor
+            public Color DefaultColor { get; set; }
+            #endregion  // DefaultColor
 
             #endregion  // Properties 
 
             #region Constructor
-            public ColorPair(StatementTokenType tokenType, Color color1, Color color2)
+            public ColorPair(StatementTokenType tokenType, Color customColor, Color defaultColor)
             {
                 this.TokenType = tokenType;
-                this.Color1 = color1;
-                this.Color2 = color2;
+                this.CustomColor = customColor;
+                this.DefaultColor = defaultColor;
             }
             #endregion  // Constructor
 

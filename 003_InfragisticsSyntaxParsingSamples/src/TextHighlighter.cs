@@ -118,9 +118,8 @@ namespace Infragistics.SyntaxParsing.Samples
         {
             this.textBox = textbox;
             TimerCallback tcb = new TimerCallback(OnTimerTick);
-            // Created stopped (due time -1). TextChanged arms it, giving a 500 ms debounce before
-            // re-highlighting.
-            this.timer = new System.Threading.Timer(tcb, null, -1, TextHighlighter.REFRESH_INTERVAL );
+            // Created stopped. TextChanged arms it, giving a 500 ms debounce before re-highlighting.
+            this.timer = new System.Threading.Timer(tcb, null, Timeout.Infinite, TextHighlighter.REFRESH_INTERVAL );
             textBox.TextChanged += new EventHandler(Textbox_TextChanged);
             textBox.SelectionChanged += new EventHandler(Textbox_SelectionChanged);
             textBox.Disposed += new EventHandler(Textbox_Disposed);
@@ -414,10 +413,10 @@ namespace Infragistics.SyntaxParsing.Samples
             String text = String.Empty;
             while (!isDisposing)
             {
-                bool t;
+                bool queued;
                 lock (lockObject)
                 {
-                    t = textChanged;
+                    queued = textChanged;
                     if (textChanged)
                     {
                         textChanged = false;
@@ -427,7 +426,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
                 // With nothing queued, the loop polls every 500 ms, so highlighting can lag up to
                 // that long after the timer fires.
-                if (!t)
+                if (!queued)
                     System.Threading.Thread.Sleep(REFRESH_INTERVAL);
                 else
                 {
@@ -533,7 +532,7 @@ namespace Infragistics.SyntaxParsing.Samples
             if (this.isDisposing)
                 return;
 
-            timer.Change(-1,REFRESH_INTERVAL);
+            timer.Change(Timeout.Infinite,REFRESH_INTERVAL);
             textBox.Invoke(new MethodInvoker(HighlightText));
         }
 

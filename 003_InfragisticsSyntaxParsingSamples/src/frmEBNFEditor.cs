@@ -375,14 +375,14 @@ namespace Infragistics.SyntaxParsing.Samples
                         Match match = this.regexBackToNonWhitespace.Match(preSymbolText);
                         if (match.Success)
                         {
-                            SpecialSequence o = this.importer.FindToken(match.Index) as SpecialSequence;
-                            if (o != null)
+                            SpecialSequence specialSequence = this.importer.FindToken(match.Index) as SpecialSequence;
+                            if (specialSequence != null)
                             {
                                 // For example, a sequence at position 10 that is 5 characters
                                 // long, in front of a terminal at 16, gives Select(10, 5). The new
                                 // sequence text then overwrites the old one.
-                                startPos = o.CharacterPosition;
-                                numSpecialSequenceCharsLeft = o.Text.Length;
+                                startPos = specialSequence.CharacterPosition;
+                                numSpecialSequenceCharsLeft = specialSequence.Text.Length;
                             }
                         }
 
@@ -554,11 +554,11 @@ namespace Infragistics.SyntaxParsing.Samples
             int start = -1;
             int length = -1;
 
-            var o = this.importer.FindToken(rtb.SelectionStart);
-            if (o != null)
+            var token = this.importer.FindToken(rtb.SelectionStart);
+            if (token != null)
             {
-                start = o.CharacterPosition;
-                length = o.Length;
+                start = token.CharacterPosition;
+                length = token.Length;
             }
             else
             {
@@ -601,17 +601,17 @@ namespace Infragistics.SyntaxParsing.Samples
 
             char keyChar = e.KeyChar;
 
-            bool isSpace = keyChar == (char)32;
+            bool isSpace = keyChar == ' ';
 
-            int ss = rtb.SelectionStart;
+            int selStart = rtb.SelectionStart;
 
             if (isSpace)
             {
-                // KeyPress runs before the space is inserted. That is why ss - 1 is the character
-                // typed just before the space, and why completion opens at ss + 1, after the
-                // space.
-                if (ss > 0 && this.IsOperator(rtb.Text[ss - 1].ToString()))
-                    this.HandleStatementCompletion(ss + 1, true);
+                // KeyPress runs before the space is inserted. That is why selStart - 1 is the
+                // character typed just before the space, and why completion opens at selStart + 1,
+                // after the space.
+                if (selStart > 0 && this.IsOperator(rtb.Text[selStart - 1].ToString()))
+                    this.HandleStatementCompletion(selStart + 1, true);
             }
         }
         #endregion //txtCode_KeyPress	
@@ -736,14 +736,14 @@ namespace Infragistics.SyntaxParsing.Samples
 
             Symbol matchingSymbol = null;
 
-            Color tsdFC = this.highlighter.ColorScheme.TerminalSymbolDeclarationForeColor;
+            Color terminalSymbolColor = this.highlighter.ColorScheme.TerminalSymbolDeclarationForeColor;
             // An empty colour in the scheme falls back to the default declaration colour.
-            if (tsdFC.IsEmpty)
-                tsdFC = EBNFTokenColorScheme.DefaultTerminalSymbolDeclarationForeColor;
+            if (terminalSymbolColor.IsEmpty)
+                terminalSymbolColor = EBNFTokenColorScheme.DefaultTerminalSymbolDeclarationForeColor;
 
-            Color ntsdFC = this.highlighter.ColorScheme.NonTerminalSymbolDeclarationForeColor;
-            if (ntsdFC.IsEmpty)
-                ntsdFC = EBNFTokenColorScheme.DefaultNonTerminalSymbolDeclarationForeColor;
+            Color nonTerminalSymbolColor = this.highlighter.ColorScheme.NonTerminalSymbolDeclarationForeColor;
+            if (nonTerminalSymbolColor.IsEmpty)
+                nonTerminalSymbolColor = EBNFTokenColorScheme.DefaultNonTerminalSymbolDeclarationForeColor;
 
             var items = new List<ImageListBox.Item>(grammar.TerminalSymbols.Count + grammar.NonTerminalSymbols.Count);
 
@@ -759,7 +759,7 @@ namespace Infragistics.SyntaxParsing.Samples
                 if (addMatchingSymbol && matchingSymbol == null && ts.Name.Equals(currentWord, StringComparison.InvariantCultureIgnoreCase))
                     matchingSymbol = ts;
 
-                items.Add(new ImageListBox.Item(ts.Name, tsdFC));
+                items.Add(new ImageListBox.Item(ts.Name, terminalSymbolColor));
             }
 
             foreach (NonTerminalSymbol nts in grammar.NonTerminalSymbols)
@@ -775,7 +775,7 @@ namespace Infragistics.SyntaxParsing.Samples
                 if (addMatchingSymbol && matchingSymbol == null && nts.Name.Equals(currentWord, StringComparison.InvariantCultureIgnoreCase))
                     matchingSymbol = nts;
 
-                items.Add(new ImageListBox.Item(nts.Name, ntsdFC));
+                items.Add(new ImageListBox.Item(nts.Name, nonTerminalSymbolColor));
             }
 
             this.ShowStatementCompletionForm(caretPos, items, currentWord, auto);
@@ -816,15 +816,15 @@ namespace Infragistics.SyntaxParsing.Samples
         {
             var items = new List<ImageListBox.Item>();
 
-            Color ssFC = this.highlighter.ColorScheme.SpecialSequenceSymbolForeColor;
-            if (ssFC.IsEmpty)
-                ssFC = EBNFTokenColorScheme.DefaultSpecialSequenceSymbolForeColor;
+            Color specialSequenceColor = this.highlighter.ColorScheme.SpecialSequenceSymbolForeColor;
+            if (specialSequenceColor.IsEmpty)
+                specialSequenceColor = EBNFTokenColorScheme.DefaultSpecialSequenceSymbolForeColor;
 
             string specialSequence = SpecialSequence.ToString(this.importer, SpecialSequenceType.IgnoreCase);
-            items.Add(new ImageListBox.Item(specialSequence, ssFC));
+            items.Add(new ImageListBox.Item(specialSequence, specialSequenceColor));
 
             specialSequence = SpecialSequence.ToString(this.importer, SpecialSequenceType.RegularExpression);
-            items.Add(new ImageListBox.Item(specialSequence, ssFC));
+            items.Add(new ImageListBox.Item(specialSequence, specialSequenceColor));
 
             // A null current word means the special-sequence list is shown without any prefix to
             // match.
@@ -850,17 +850,17 @@ namespace Infragistics.SyntaxParsing.Samples
             if (string.IsNullOrEmpty(value))
                 return false;
 
-            var n = this.importer.Notation;
+            var notation = this.importer.Notation;
 
-            if (value.Equals(n.AlternationOperatorSymbol) ||
-                value.Equals(n.ConcatenationOperatorSymbol) ||
-                value.Equals(n.ConjunctionOperatorSymbol) ||
-                value.Equals(n.NegationOperatorSymbol) ||
-                value.Equals(n.RepetitionOperatorSymbol) ||
-                value.Equals(n.GroupingBlockOpeningSymbol) ||
-                value.Equals(n.OptionalBlockOpeningSymbol) ||
-                value.Equals(n.RepetitionBlockOpeningSymbol) ||
-                value.Equals(n.AssignmentSymbol))
+            if (value.Equals(notation.AlternationOperatorSymbol) ||
+                value.Equals(notation.ConcatenationOperatorSymbol) ||
+                value.Equals(notation.ConjunctionOperatorSymbol) ||
+                value.Equals(notation.NegationOperatorSymbol) ||
+                value.Equals(notation.RepetitionOperatorSymbol) ||
+                value.Equals(notation.GroupingBlockOpeningSymbol) ||
+                value.Equals(notation.OptionalBlockOpeningSymbol) ||
+                value.Equals(notation.RepetitionBlockOpeningSymbol) ||
+                value.Equals(notation.AssignmentSymbol))
                 return true;
             else
                 return false;

@@ -114,9 +114,9 @@ namespace Infragistics.SyntaxParsing.Samples
         void lstMembers_KeyPress(object sender, KeyPressEventArgs e)
         {
             char keyChar = e.KeyChar;
-            bool close = true;
+            bool keepOpen = true;
             if (Char.IsWhiteSpace(keyChar))
-                close = false;
+                keepOpen = false;
             else if (exclusions != null)
             {
                 foreach (String exclusion in exclusions)
@@ -127,13 +127,13 @@ namespace Infragistics.SyntaxParsing.Samples
                         continue;
                     if (exclusion[0] == keyChar)
                     {
-                        close = false;
+                        keepOpen = false;
                         break;
                     }
                 }
             }
 
-            if (!close)
+            if (!keepOpen)
             {
                 this.additionalChars = keyChar.ToString();
                 SelectAndClose(SelectedText);
