@@ -152,8 +152,7 @@ namespace Infragistics.SyntaxParsing.Samples
         /// <param name="selectionStart">The character cursor position in the <see cref="RichTextBox"/> from which to match the requested context node.</param>
         public ParseNode GetCurrentContext(int selectionStart)
         {
-            ParseNode node = this.FindNode(this.parseTree, selectionStart);
-            return node;
+            return this.FindNode(this.parseTree, selectionStart);
         }
         #endregion  // GetCurrentContext
         #endregion  // Public

@@ -117,9 +117,8 @@ namespace Infragistics.SyntaxParsing.Samples
         protected TextHighlighter(RichTextBox textbox)
         {
             this.textBox = textbox;
-            TimerCallback tcb = new TimerCallback(OnTimerTick);
             // Created stopped. TextChanged arms it, giving a 500 ms debounce before re-highlighting.
-            this.timer = new System.Threading.Timer(tcb, null, Timeout.Infinite, TextHighlighter.REFRESH_INTERVAL );
+            this.timer = new System.Threading.Timer(new TimerCallback(OnTimerTick), null, Timeout.Infinite, TextHighlighter.REFRESH_INTERVAL );
             textBox.TextChanged += new EventHandler(Textbox_TextChanged);
             textBox.SelectionChanged += new EventHandler(Textbox_SelectionChanged);
             textBox.Disposed += new EventHandler(Textbox_Disposed);

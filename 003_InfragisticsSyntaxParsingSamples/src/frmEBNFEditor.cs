@@ -146,9 +146,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
         public void ShowMe(frmMain mainForm, string filename)
         {
-            Grammar grammar = null;
-
-            this.ShowMe(mainForm, filename, grammar);
+            this.ShowMe(mainForm, filename, null);
         }
 
         public void ShowMe(frmMain mainForm, string filename, Grammar grammar)
@@ -225,8 +223,6 @@ namespace Infragistics.SyntaxParsing.Samples
             this.toolTip.Enable(errors);
 
             this.SetTimeElapsed(-1);
-
-            this.toolTip.Enable(errors);
         }
 
         private void highlighter_Highlighting(object sender, EventArgs e)

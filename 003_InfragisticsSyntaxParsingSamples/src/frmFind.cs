@@ -173,10 +173,7 @@ namespace Infragistics.SyntaxParsing.Samples
 		/// <returns>True if something to find else false.</returns>
 		public bool FindNext()
 		{
-			int currentPos = this.currentPos;
-			int pos = this._FindNext(currentPos, true);
-
-			return pos >= 0;
+			return this._FindNext(this.currentPos, true) >= 0;
 		}
 
 		/// <summary>

@@ -169,8 +169,6 @@ namespace Infragistics.SyntaxParsing.Samples
 			{
 				syntaxRule = rule as SyntaxRule;
 			
-				node = null;
-
 				node = nodes.Add( FormatRule( rule ) );
 				SetForeColor( rule.RuleType, node );
 
@@ -195,10 +193,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
 			// Deferred so every sibling is marked as processed before any child subtree expands.
 			foreach ( RuleTreePair rulePair in rulesToProcessLater )
-			{
-				pair = rulePair;
-				AddNodes( pair.Nodes, pair.Rules, alreadyProcessed );
-			}
+				AddNodes( rulePair.Nodes, rulePair.Rules, alreadyProcessed );
 		}
 
 		private static void SetForeColor( Symbol symbol, TreeNode node )

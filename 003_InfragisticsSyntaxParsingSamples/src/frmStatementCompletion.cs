@@ -146,8 +146,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
         void lstMembers_MouseDoubleClick(object sender, MouseEventArgs e)
         {
-            String selected = SelectedText;
-            SelectAndClose(selected);
+            SelectAndClose(SelectedText);
         }
 
         #endregion //lstMembers_MouseDoubleClick	
