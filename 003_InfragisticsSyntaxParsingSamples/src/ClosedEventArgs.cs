@@ -4,7 +4,7 @@ namespace Infragistics.SyntaxParsing.Samples
     using System.Text;
 
     /// <summary>
-    /// Represents the containter to be used when the <see cref="XamEBNFCodeEditor.Closed"/> event is fired.
+    /// Represents the containter to be used when the <see cref="frmStatementCompletion.Closed"/> event is fired.
     /// </summary>
     public class ClosedEventArgs
     {
@@ -30,7 +30,7 @@ namespace Infragistics.SyntaxParsing.Samples
         /// </summary>
         /// <remarks>
         /// <para class="body">
-        /// The value of the <see cref="CurrentText"/> property represents the text at the time the char was inserted but do not include anything positioned after the insertion point either due to user interaction or due to code executed in response to the <see cref="XamEBNFCodeEditor.Closed"/> event.
+        /// The value of the <see cref="CurrentText"/> property represents the text at the time the char was inserted but do not include anything positioned after the insertion point either due to user interaction or due to code executed in response to the <see cref="frmStatementCompletion.Closed"/> event.
         /// </para>
         /// </remarks>
         public string Text
@@ -58,7 +58,7 @@ namespace Infragistics.SyntaxParsing.Samples
 
         #region StartPos
         /// <summary>
-        /// Gets the text cursor position of the text to be be inserted when the <see cref="XamEBNFCodeEditor.Closed"/> event is fired.
+        /// Gets the text cursor position of the text to be be inserted when the <see cref="frmStatementCompletion.Closed"/> event is fired.
         /// </summary>
         public int StartPos
         {
@@ -83,7 +83,7 @@ namespace Infragistics.SyntaxParsing.Samples
         /// </summary>
         /// <param name="currentText">The text as it was prior to typing in the current character.</param>
         /// <param name="newText">The full text as of the time of the char being typied.</param>
-        /// <param name="startPos">The text cursor position of the text to be be inserted when the <see cref="XamEBNFCodeEditor.Closed"/> event is fired.</param>
+        /// <param name="startPos">The text cursor position of the text to be be inserted when the <see cref="frmStatementCompletion.Closed"/> event is fired.</param>
         /// <param name="additionalCharsAfter">The additional characters positioned after the current text position of the text editor's cursor..</param>
         /// <remarks>
         /// <para clas="body">
