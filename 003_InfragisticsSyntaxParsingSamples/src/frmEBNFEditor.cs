@@ -156,8 +156,6 @@ namespace Infragistics.SyntaxParsing.Samples
             if (this.importer == null)
                 this.importer = new GrammarImporter();
 
-            ImportResult result = null;
-
             this.highlighter = new EBNFTextHighlighter(this.txtCode, this.importer);
             this.highlighter.CompileComplete += highlighter_CompileComplete;
             this.highlighter.Highlighting += highlighter_Highlighting;
@@ -191,9 +189,9 @@ namespace Infragistics.SyntaxParsing.Samples
             // compiled; the lock keeps the highlighter's worker thread off the importer meanwhile.
             lock (this.importer)
             {
-                result = this.lastResult = this.importer.Load(this.txtCode.Text);
+                this.lastResult = this.importer.Load(this.txtCode.Text);
 
-                if (grammar != null && result != null && result.Success)
+                if (grammar != null && this.HasValidGrammar)
                     grammar.InitializeFrom(this.importer.Grammar);
             }
         }
